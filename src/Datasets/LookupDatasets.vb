@@ -1,0 +1,120 @@
+Namespace Global.TALMEBEX.Services.ClinicServices.Datasets
+
+    Public Class FamilyRosterDataset
+        Inherits ClinicDataSet
+
+        Public Sub FillFamilyRosterDataset(ByVal clinicId As Guid)
+            FillTable("FamilyRoster", "SELECT * FROM FamilyRoster WHERE Cln_ID = @Cln_ID", "@Cln_ID", clinicId)
+        End Sub
+
+        Public Sub SaveFamilyRosterDataset()
+            SaveTables("FamilyRoster")
+        End Sub
+    End Class
+
+    Public Class MemberRosterDataset
+        Inherits ClinicDataSet
+
+        Public Sub FillMemberRosterDataset(ByVal clinicId As Guid)
+            FillTable("MemberRoster", "SELECT * FROM MemberRoster WHERE Cln_ID = @Cln_ID", "@Cln_ID", clinicId)
+        End Sub
+
+        Public Sub SaveMemberRosterDataset()
+            SaveTables("MemberRoster")
+        End Sub
+    End Class
+
+    Public Class CertificationSnapshotDataSet
+        Inherits ClinicDataSet
+
+        Public Sub FillCertificationSnapshotDataSet(ByVal familyMemberId As Guid)
+            FillTable("CertificationSnapshot", "SELECT * FROM CertificationSnapshot WHERE FMem_ID = @FMem_ID", "@FMem_ID", familyMemberId)
+        End Sub
+
+        Public Sub SaveCertificationSnapshotDataSet()
+            SaveTables("CertificationSnapshot")
+        End Sub
+    End Class
+
+    Public Class StatewideListDataSet
+        Inherits ClinicDataSet
+
+        Public Sub FillStatewideListDataSet(ByVal FFMemberId As Integer)
+            FillTable("StatewideList", "SELECT * FROM StatewideList WHERE FFMemberId = @FFMemberId", "@FFMemberId", FFMemberId)
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' EBT cards by number. Card numbers are bound as Int64 so that 19 digits stay exact. The
+    ''' table exists before any fill, so that a save of no cards (nothing filled) finds it.
+    ''' </summary>
+    Public Class EBTCardDataSet
+        Inherits ClinicDataSet
+
+        Public Sub New()
+            Tables.Add("EBTCard")
+        End Sub
+
+        Public Sub FillEBTCardDataset(ByVal cardNumber As Decimal)
+            FillTable("EBTCard", "SELECT * FROM EBTCard WHERE CardNr = @CardNr", "@CardNr", CLng(cardNumber))
+        End Sub
+
+        Public Sub FillEBTCardDataset(ByVal cardNumber1 As Decimal, ByVal cardNumber2 As Decimal)
+            FillTable("EBTCard", "SELECT * FROM EBTCard WHERE CardNr IN (@CardNr1, @CardNr2)", "@CardNr1", CLng(cardNumber1), "@CardNr2", CLng(cardNumber2))
+        End Sub
+
+        Public Sub SaveEBTCardDataSet()
+            SaveTables("EBTCard")
+        End Sub
+    End Class
+
+    Public Class ManualFIDataSet
+        Inherits ClinicDataSet
+
+        ''' <summary>
+        ''' The FIs whose numbers FINumbers lists, comma-separated (quoted or not).
+        ''' </summary>
+        Public Sub FillManualFIDataset(ByVal FINumbers As String)
+            Dim numbers() As String = FINumbers.Split(","c).Select(Function(n) n.Trim(" "c, "'"c)).ToArray()
+            Dim names As New List(Of String)
+            Dim args As New List(Of Object)
+            For i As Integer = 0 To numbers.Length - 1
+                names.Add("@FI_Nr" & i)
+                args.Add(names(i))
+                args.Add(numbers(i))
+            Next
+            FillTable("FI", "SELECT * FROM FI WHERE FI_Nr IN (" & String.Join(", ", names) & ")", args.ToArray())
+        End Sub
+    End Class
+
+    Public Class BenefitsAvailableDataSet
+        Inherits ClinicDataSet
+
+        ''' <summary>
+        ''' The benefits that match every criterion given; a criterion that is Nothing or empty
+        ''' is left out.
+        ''' </summary>
+        Public Sub FillBenefitsAvailableDataSet(ByVal LA_ID As Guid?, ByVal clinicID As Guid?, ByVal stfpID As Guid?, ByVal economicUnitNumber As String)
+            Dim sql As String = "SELECT * FROM BenefitsAvailable WHERE 1 = 1"
+            Dim args As New List(Of Object)
+            For Each criterion As KeyValuePair(Of String, Object) In New Dictionary(Of String, Object) From {
+                    {"LA_ID", LA_ID}, {"Cln_ID", clinicID}, {"StfpID", stfpID}, {"EconomicUnitNr", If(String.IsNullOrEmpty(economicUnitNumber), Nothing, economicUnitNumber)}}
+                If criterion.Value IsNot Nothing Then
+                    sql &= " AND " & criterion.Key & " = @" & criterion.Key
+                    args.Add("@" & criterion.Key)
+                    args.Add(criterion.Value)
+                End If
+            Next
+            FillTable("BenefitsAvailable", sql, args.ToArray())
+        End Sub
+    End Class
+
+    Public Class ScannedDocumentDataset
+        Inherits ClinicDataSet
+
+        Public Sub FillScannedDocument(ByVal id As Guid)
+            FillTable("ScannedDocument", "SELECT * FROM ScannedDocument WHERE ID = @ID", "@ID", id)
+        End Sub
+    End Class
+
+End Namespace
