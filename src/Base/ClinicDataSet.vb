@@ -80,6 +80,19 @@ Namespace Global.TALMEBEX.Services.ClinicServices.Datasets
             If Not Relations.Contains(name) Then Relations.Add(name, Tables(parent).Columns("ID"), Tables(child).Columns(childColumn), False)
         End Sub
 
+        ''' <summary>
+        ''' The parameters "@name0, @name1, ..." of the values, added to args; NULL when there are none.
+        ''' </summary>
+        Protected Shared Function ParameterList(ByVal name As String, ByVal values As IEnumerable(Of Object), ByVal args As List(Of Object)) As String
+            Dim names As New List(Of String)
+            For Each value As Object In values
+                names.Add("@" & name & names.Count)
+                args.Add(names.Last())
+                args.Add(value)
+            Next
+            Return If(names.Count = 0, "NULL", String.Join(", ", names))
+        End Function
+
         Protected Sub SaveTables(ByVal ParamArray names() As String)
             DataAccess.Save(names.Select(Function(name) Tables(name)).ToArray())
         End Sub

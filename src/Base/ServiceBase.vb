@@ -50,6 +50,16 @@ Namespace Global.TALMEBEX.Services.Base.BusinessObjects
         End Function
     End Class
 
+    Friend Module ServiceLists
+        ''' <summary>
+        ''' The list in field, created on first read, so that a list is never Nothing.
+        ''' </summary>
+        Friend Function Ensure(Of TList As New)(ByRef field As TList) As TList
+            If field Is Nothing Then field = New TList()
+            Return field
+        End Function
+    End Module
+
     ''' <summary>
     ''' What every dataset entity carries over the wire. Lists are created on first read, so a
     ''' message that leaves one out still yields an empty list.
@@ -69,11 +79,6 @@ Namespace Global.TALMEBEX.Services.Base.BusinessObjects
                 _ServiceMessages = value
             End Set
         End Property
-
-        Protected Shared Function Ensure(Of TList As New)(ByRef field As TList) As TList
-            If field Is Nothing Then field = New TList()
-            Return field
-        End Function
     End Class
 
     ''' <summary>
@@ -83,11 +88,6 @@ Namespace Global.TALMEBEX.Services.Base.BusinessObjects
         Public Property ID As Guid
         Public Property isNew As Boolean
         Public Property isChanged As Boolean
-
-        Protected Shared Function Ensure(Of TList As New)(ByRef field As TList) As TList
-            If field Is Nothing Then field = New TList()
-            Return field
-        End Function
     End Class
 
 End Namespace

@@ -151,14 +151,9 @@ Namespace Global.TALMEBEX.Services.ClinicServices.Datasets
             Fill(IncomeFamily, "SELECT * FROM IncomeFamily WHERE BFam_ID = @ID" & ebt, id)
             Fill(EBTCard, "SELECT t.* FROM EBTCard t JOIN IncomeFamily i ON i.ID = t.IncF_ID WHERE i.BFam_ID = @ID" & ebt, id)
 
-            Dim names As New List(Of String)
             Dim args As New List(Of Object)
-            For Each certId As String In certids.Split(","c).Select(Function(c) c.Trim("'"c, " "c)).Where(Function(c) c.Length > 0)
-                names.Add("@C" & names.Count)
-                args.Add(names.Last())
-                args.Add(New Guid(certId))
-            Next
-            FillTable("CertificationSnapshot", "SELECT * FROM CertificationSnapshot WHERE ID IN (" & If(names.Count = 0, "NULL", String.Join(", ", names)) & ")", args.ToArray())
+            Dim ids As IEnumerable(Of Object) = certids.Split(","c).Select(Function(c) c.Trim("'"c, " "c)).Where(Function(c) c.Length > 0).Select(Function(c) CObj(New Guid(c)))
+            FillTable("CertificationSnapshot", "SELECT * FROM CertificationSnapshot WHERE ID IN (" & ParameterList("C", ids, args) & ")", args.ToArray())
 
             Relate("BenefitFamily", "FamilyMember", "BFam_ID")
             Relate("FamilyMember", "Participant", "FMem_ID")

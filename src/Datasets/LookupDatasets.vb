@@ -75,15 +75,9 @@ Namespace Global.TALMEBEX.Services.ClinicServices.Datasets
         ''' The FIs whose numbers FINumbers lists, comma-separated (quoted or not).
         ''' </summary>
         Public Sub FillManualFIDataset(ByVal FINumbers As String)
-            Dim numbers() As String = FINumbers.Split(","c).Select(Function(n) n.Trim(" "c, "'"c)).ToArray()
-            Dim names As New List(Of String)
             Dim args As New List(Of Object)
-            For i As Integer = 0 To numbers.Length - 1
-                names.Add("@FI_Nr" & i)
-                args.Add(names(i))
-                args.Add(numbers(i))
-            Next
-            FillTable("FI", "SELECT * FROM FI WHERE FI_Nr IN (" & String.Join(", ", names) & ")", args.ToArray())
+            Dim numbers As IEnumerable(Of Object) = FINumbers.Split(","c).Select(Function(n) CObj(n.Trim(" "c, "'"c)))
+            FillTable("FI", "SELECT * FROM FI WHERE FI_Nr IN (" & ParameterList("FI_Nr", numbers, args) & ")", args.ToArray())
         End Sub
     End Class
 
@@ -95,17 +89,12 @@ Namespace Global.TALMEBEX.Services.ClinicServices.Datasets
         ''' is left out.
         ''' </summary>
         Public Sub FillBenefitsAvailableDataSet(ByVal LA_ID As Guid?, ByVal clinicID As Guid?, ByVal stfpID As Guid?, ByVal economicUnitNumber As String)
-            Dim sql As String = "SELECT * FROM BenefitsAvailable WHERE 1 = 1"
-            Dim args As New List(Of Object)
-            For Each criterion As KeyValuePair(Of String, Object) In New Dictionary(Of String, Object) From {
-                    {"LA_ID", LA_ID}, {"Cln_ID", clinicID}, {"StfpID", stfpID}, {"EconomicUnitNr", If(String.IsNullOrEmpty(economicUnitNumber), Nothing, economicUnitNumber)}}
-                If criterion.Value IsNot Nothing Then
-                    sql &= " AND " & criterion.Key & " = @" & criterion.Key
-                    args.Add("@" & criterion.Key)
-                    args.Add(criterion.Value)
-                End If
-            Next
-            FillTable("BenefitsAvailable", sql, args.ToArray())
+            Dim filter As New SearchFilter()
+            filter.Add("LA_ID = @LA_ID", "@LA_ID", LA_ID)
+            filter.Add("Cln_ID = @Cln_ID", "@Cln_ID", clinicID)
+            filter.Add("StfpID = @StfpID", "@StfpID", stfpID)
+            filter.Add("EconomicUnitNr = @EconomicUnitNr", "@EconomicUnitNr", economicUnitNumber)
+            FillTable("BenefitsAvailable", "SELECT * FROM BenefitsAvailable" & filter.Where(), filter.Args.ToArray())
         End Sub
     End Class
 
