@@ -168,4 +168,46 @@ Public Class BenefitFamilyTests
                       "Cannot save the following FIs because their Food Packages have been updated by another user.  Please refresh your data and print the FIs again. " & vbCrLf & "301"}, result.ServiceMessages)
         Assert.Equal(0, Count("FI"))
     End Sub
+
+    ''' <summary>
+    ''' Saves a new package on day of February with its FI, through a new state FI of two lines and
+    ''' a new state Rx of one line at seqNr.
+    ''' </summary>
+    Private Sub SaveStatePackage(ByVal products() As Guid, ByVal day As Integer, ByVal seqNr As Byte)
+        Dim entity As BenefitFamilyDatasetEntity = Read()
+        Dim sfi As New StateFI With {.ID = Guid.NewGuid(), .isNew = True}
+        For Each product As Guid In products
+            sfi.SFIContentsList.Add(New SFIContents With {.ID = Guid.NewGuid(), .SFI_ID = sfi.ID, .PCon_ID = product, .ItemQt = 2, .isNew = True})
+        Next
+        Dim srx As New StateRx With {.ID = Guid.NewGuid(), .InsertStfpID = Staff, .InsertDt = Date.Today, .isNew = True}
+        srx.SRxContentsList.Add(New SRxContents With {.ID = Guid.NewGuid(), .SRx_ID = srx.ID, .SFI_ID = sfi.ID, .FISeqNr = seqNr, .InsertStfpID = Staff, .InsertDt = Date.Today, .isNew = True})
+        entity.StateFIList.Add(sfi)
+        entity.StateRxList.Add(srx)
+        Dim rx As New ParticipantRX With {.ID = Guid.NewGuid(), .Part_ID = PartId, .SRx_ID = srx.ID, .SRx1_ID = Guid.Empty, .SRX2_ID = Guid.Empty,
+            .EffectiveBegDt = New DateTime(2024, 2, day), .ModifyDt = New DateTime(2024, 2, day), .ModifyStfpID = Staff, .isNew = True}
+        Part(entity).ParticipantRXList.Add(rx)
+        Dim fi As FI = NewFI(rx.ID, "40" & day)
+        fi.SFI_ID = sfi.ID
+        Part(entity).FIList.Add(fi)
+
+        Assert.Empty(Service.SaveBenefitFamily(entity, False, False, False).ServiceMessages)
+    End Sub
+
+    <Fact>
+    Public Sub StateFIsAndRxsAlreadyStoredAreReusedAndNotStoredAgain()
+        Dim products() As Guid = {Guid.NewGuid(), Guid.NewGuid()}
+        SaveStatePackage(products, 1, 1)
+        Dim sfiId As Object = DataAccess.Scalar("SELECT ID FROM StateFI"), srxId As Object = DataAccess.Scalar("SELECT ID FROM StateRx")
+
+        SaveStatePackage(products, 2, 1)
+
+        Assert.Equal({1, 2, 1, 1}, {"StateFI", "SFIContents", "StateRx", "SRxContents"}.Select(Function(t) Count(t)))
+        Assert.Equal(2, Count("ParticipantRX", "SRx_ID = @ID", {"@ID", srxId}))
+        Assert.Equal(2, Count("FI", "SFI_ID = @ID", {"@ID", sfiId}))
+
+        SaveStatePackage(products, 3, 2)
+
+        Assert.Equal({1, 2, 2, 2}, {"StateFI", "SFIContents", "StateRx", "SRxContents"}.Select(Function(t) Count(t)))
+        Assert.Equal(3, Count("FI", "SFI_ID = @ID", {"@ID", sfiId}))
+    End Sub
 End Class

@@ -114,17 +114,20 @@ Public Class LookupTests
     End Sub
 
     <Fact>
-    Public Sub TwoEBTCardsAreSavedThroughTheMergeAndNoCardsSaveNothing()
-        Dim existing As Guid = Guid.NewGuid()
+    Public Sub EBTCardsAreSavedThroughTheMergeOnceEachAndNoCardsSaveNothing()
+        Dim existing As Guid = Guid.NewGuid(), sameNumber As Guid = Guid.NewGuid()
         Insert("EBTCard", "ID", existing, "CardNr", 12345L, "StatusCd", "A", "IssueDt", New DateTime(2024, 3, 4))
+        Insert("EBTCard", "ID", sameNumber, "CardNr", 12345L, "StatusCd", "A")
         Dim entity As New EBTCardDataSetEntity With {.SessionID = SessionId}
         entity.EBTCardList.Add(New EBTCard With {.ID = existing, .CardNr = 12345D, .StatusCd = "L", .IssueDt = New DateTime(2024, 3, 4), .isChanged = True})
+        entity.EBTCardList.Add(New EBTCard With {.ID = sameNumber, .CardNr = 12345D, .StatusCd = "S", .isChanged = True})
         entity.EBTCardList.Add(New EBTCard With {.ID = Guid.NewGuid(), .CardNr = LongCardNr, .StatusCd = "A", .isNew = True})
 
         Dim saved As EBTCardDataSetEntity = Service.SaveEBTCard(entity)
 
-        Assert.Equal({LongCardNr, 12345D}.OrderBy(Function(n) n), saved.EBTCardList.Select(Function(c) c.CardNr).OrderBy(Function(n) n))
-        Assert.Equal("L", saved.EBTCardList.First(Function(c) c.ID = existing).StatusCd)
+        Assert.Equal({12345D, 12345D, LongCardNr}, saved.EBTCardList.Select(Function(c) c.CardNr).OrderBy(Function(n) n))
+        Assert.Equal({"L", "S"}, {existing, sameNumber}.Select(Function(id) saved.EBTCardList.Single(Function(c) c.ID = id).StatusCd))
+        Assert.Equal(1, Count("EBTCard", "StatusCd = 'S'"))
         Assert.Equal(CLng(LongCardNr), CLng(DataAccess.Scalar("SELECT CardNr FROM EBTCard WHERE StatusCd = 'A'")))
         Assert.Equal(0, Count("LaptopDiffgram"))
         Assert.Empty(Service.SaveEBTCard(New EBTCardDataSetEntity With {.SessionID = SessionId}).EBTCardList)

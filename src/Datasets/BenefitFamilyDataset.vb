@@ -178,7 +178,7 @@ Namespace Global.TALMEBEX.Services.ClinicServices.Datasets
         End Sub
 
         Public Sub SaveStateRxDataset()
-            SaveTables("StateFI", "SFIContents", "StateRx", "SRxContents")
+            DataAccess.Save(StateFI, SFIContents, StateRx, SRxContents)
         End Sub
 #End Region
 

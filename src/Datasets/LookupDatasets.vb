@@ -46,7 +46,8 @@ Namespace Global.TALMEBEX.Services.ClinicServices.Datasets
 
     ''' <summary>
     ''' EBT cards by number. Card numbers are bound as Int64 so that 19 digits stay exact. The
-    ''' table exists before any fill, so that a save of no cards (nothing filled) finds it.
+    ''' table exists before any fill, so that a save of no cards (nothing filled) finds it. A fill
+    ''' keys the table on ID, so that DataSet.Merge matches the rows of cards that share a number.
     ''' </summary>
     Public Class EBTCardDataSet
         Inherits ClinicDataSet
@@ -57,10 +58,12 @@ Namespace Global.TALMEBEX.Services.ClinicServices.Datasets
 
         Public Sub FillEBTCardDataset(ByVal cardNumber As Decimal)
             FillTable("EBTCard", "SELECT * FROM EBTCard WHERE CardNr = @CardNr", "@CardNr", CLng(cardNumber))
+            Tables("EBTCard").PrimaryKey = {Tables("EBTCard").Columns("ID")}
         End Sub
 
         Public Sub FillEBTCardDataset(ByVal cardNumber1 As Decimal, ByVal cardNumber2 As Decimal)
             FillTable("EBTCard", "SELECT * FROM EBTCard WHERE CardNr IN (@CardNr1, @CardNr2)", "@CardNr1", CLng(cardNumber1), "@CardNr2", CLng(cardNumber2))
+            Tables("EBTCard").PrimaryKey = {Tables("EBTCard").Columns("ID")}
         End Sub
 
         Public Sub SaveEBTCardDataSet()

@@ -46,7 +46,7 @@ Namespace Global.TALMEBEX.Services.ClinicServices.Datasets
                 Add("UPPER(" & column & ") LIKE " & parameter, parameter, Left(code, 1) & "%")
                 _soundexCodes.Add(New KeyValuePair(Of String, String)(resultColumn, code))
             Else
-                Add("UPPER(" & column & ")" & If(wild, " LIKE ", " = ") & parameter, parameter, value.ToUpperInvariant() & If(wild, "%", ""))
+                Add("UPPER(" & column & ")" & If(wild, " LIKE ", " = ") & "UPPER(" & parameter & ")", parameter, value & If(wild, "%", ""))
             End If
         End Sub
 
