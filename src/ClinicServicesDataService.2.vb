@@ -47,6 +47,8 @@ Partial Public Class ClinicServicesDataService
             'We want to retry saving 3 times if there is a concurrency/deadlock error
             'in SQL Server.  We do this by catching the exception and retrying again
             Dim i As Integer = 0
+            ' Set once the save has committed, so a retry of the reload does not save again.
+            Dim saved As Boolean = False
             While i < 3
                 Try
                     'We only want to affect the rows that were passed in.
@@ -66,10 +68,11 @@ Partial Public Class ClinicServicesDataService
                         dataset.FillEBTCardDataset(entity.EBTCardList(0).CardNr)
 
                         'Now that we have the data merged, we need to put our updates into it
-                        convertor.LoadCollectionIntoDataset(dataset, entity)
+                        If Not saved Then convertor.LoadCollectionIntoDataset(dataset, entity)
 
                         'Save our participant
-                        dataset.SaveEBTCardDataSet()
+                        If Not saved Then dataset.SaveEBTCardDataSet()
+                        saved = True
 
                         'Execute a clear so that all of the rows are marked as Unchanged
                         'and then reload with just the data we were passed in.
@@ -103,10 +106,11 @@ Partial Public Class ClinicServicesDataService
 
                         'Step 2 is to load the collection which was passed into the web
                         'service (with the updates we want to save) into the dataset.
-                        convertor.LoadCollectionIntoDataset(dataset, entity)
+                        If Not saved Then convertor.LoadCollectionIntoDataset(dataset, entity)
 
                         'Save our participants
-                        dataset.SaveEBTCardDataSet()
+                        If Not saved Then dataset.SaveEBTCardDataSet()
+                        saved = True
 
                         'Execute a clear so that all of the rows are marked as Unchanged
                         'and then reload with just the data we were passed in.

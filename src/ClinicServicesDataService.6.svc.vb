@@ -60,9 +60,13 @@ Partial Public Class ClinicServicesDataService
         parm.Value = stateRxEntity.InsertDt
         insertCommand.Parameters.Add(parm)
 
-        connection.Open()
-        insertCommand.ExecuteNonQuery()
-        connection.Close()
+        Try
+            connection.Open()
+            insertCommand.ExecuteNonQuery()
+        Finally
+            insertCommand.Dispose()
+            connection.Close()
+        End Try
 
     End Sub
 
@@ -96,9 +100,13 @@ Partial Public Class ClinicServicesDataService
         parm.Value = stateRxContents.InsertDt
         insertCommand.Parameters.Add(parm)
 
-        connection.Open()
-        insertCommand.ExecuteNonQuery()
-        connection.Close()
+        Try
+            connection.Open()
+            insertCommand.ExecuteNonQuery()
+        Finally
+            insertCommand.Dispose()
+            connection.Close()
+        End Try
     End Sub
 
 #End Region

@@ -175,6 +175,8 @@ Partial Public Class ClinicServicesDataService
             Dim dsConvtr As New BusinessObjects.BenefitFamilyConvertor
 
             Dim cnter As Integer = 0
+            ' Set once the save has committed, so a retry of the reload does not save again.
+            Dim saved As Boolean = False
 
             ' This is the main save, with up to three attempts. SrvLstErrorMessages is rebuilt on
             ' each attempt, but anything removed from entity in an earlier attempt stays removed.
@@ -516,13 +518,13 @@ Partial Public Class ClinicServicesDataService
                                                     If prtObjj.OriginalSRx1_ID.HasValue AndAlso Not prtObjj.OriginalSRx1_ID.Value.Equals(Guid.Empty) Then
                                                         SRx1_ID = prtObjj.OriginalSRx1_ID.Value
                                                     Else
-                                                        SRx1_ID = prtObjj.SRx1_ID.Value
+                                                        SRx1_ID = prtObjj.SRx1_ID.GetValueOrDefault()
                                                     End If
                                                     Dim SRx2_ID As Guid
                                                     If prtObjj.OriginalSRX2_ID.HasValue AndAlso Not prtObjj.OriginalSRX2_ID.Value.Equals(Guid.Empty) Then
                                                         SRx2_ID = prtObjj.OriginalSRX2_ID.Value
                                                     Else
-                                                        SRx2_ID = prtObjj.SRX2_ID.Value
+                                                        SRx2_ID = prtObjj.SRX2_ID.GetValueOrDefault()
                                                     End If
                                                     Dim SRx11_ID As Guid = Guid.Empty
                                                     If Not prtRxRw.IsSRx1_IDNull Then
@@ -742,7 +744,7 @@ Partial Public Class ClinicServicesDataService
                     End If
 
                     'save batch
-                    If blnSave Then
+                    If blnSave AndAlso Not saved Then
                         ' Constraints are off while the entity is loaded so rows can go in any
                         ' order. Setting them back on checks all rows and throws
                         ' ConstraintException if any fail.
@@ -751,6 +753,7 @@ Partial Public Class ClinicServicesDataService
                         ds.EnforceConstraints = True
                         Try
                             Call ds.SaveBenefitFamilyDataset(isEBTState, isMergeUtility, isFarmersMarketState)
+                            saved = True
                         Catch ex As SqlException
                             ' A violation of idx_Participant_FMem_ID is reported as a message, and
                             ' this attempt is not retried. Any other SqlException goes to the

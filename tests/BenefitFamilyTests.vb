@@ -153,10 +153,16 @@ Public Class BenefitFamilyTests
     End Sub
 
     <Fact>
-    Public Sub NewFIsOfAPackageAnotherUserDeletedOrChangedAreNotSaved()
+    Public Sub OnlyNewFIsOfAPackageAnotherUserDeletedOrChangedAreRejected()
         Dim deleted As Guid = AddPackage()
         Dim changed As Guid = AddPackage()
+        Dim unchanged As Guid = AddPackage()
         Dim entity As BenefitFamilyDatasetEntity = Read()
+        ' A package sent without its second and third SRx compares them as empty.
+        Dim sent As ParticipantRX = Part(entity).ParticipantRXList.Single(Function(r) r.ID = unchanged)
+        sent.SRx1_ID = Nothing
+        sent.SRX2_ID = Nothing
+        Part(entity).FIList.Add(NewFI(unchanged, "302"))
         DataAccess.Execute("DELETE FROM ParticipantRX WHERE ID = @ID", "@ID", deleted)
         DataAccess.Execute("UPDATE ParticipantRX SET SRx_ID = @SRx, ModifyStfpID = @Stfp WHERE ID = @ID", "@SRx", Guid.NewGuid(), "@Stfp", Guid.NewGuid(), "@ID", changed)
         Part(entity).FIList.Add(NewFI(deleted, "300"))
