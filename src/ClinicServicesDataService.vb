@@ -32,15 +32,15 @@ Partial Public Class ClinicServicesDataService
             ' medical documentation or income families being deleted, and it saves that on its
             ' own, before the main save below runs.
             If entity.BenefitFamilyList.Count > 0 AndAlso Not entity.BenefitFamilyList(0).isNew Then
-                Dim FMMprtIstDelList As List(Of Guid) = New List(Of Guid)
-                Dim FMMprtIncFIDelList As List(Of Guid) = New List(Of Guid)
+                Dim deletedMedDocIds As List(Of Guid) = New List(Of Guid)
+                Dim deletedIncomeFamilyIds As List(Of Guid) = New List(Of Guid)
 
                 ' Only ParticipantList(0) of each member is examined here and in the checks below.
                 For Each FM As BusinessObjects.FamilyMember In entity.BenefitFamilyList(0).FamilyMemberList
                     If FM.ParticipantList.Count > 0 Then
                         For Each prtRx As BusinessObjects.ParticipantRX In FM.ParticipantList(0).ParticipantRXList
                             For Each medDoc As BusinessObjects.MedicalDocumentation In prtRx.MedicalDocumentationDeletedList
-                                FMMprtIstDelList.Add(medDoc.ID)
+                                deletedMedDocIds.Add(medDoc.ID)
                             Next
 
                             ' New medical documents are collected so a container linked to one is
@@ -67,11 +67,11 @@ Partial Public Class ClinicServicesDataService
                 For Each incFam As IncomeFamily In entity.BenefitFamilyList(0).IncomeFamilyDeletedList
                     ' A deleted income family is only collected when it still has EBT cards.
                     If incFam.EBTCardList IsNot Nothing AndAlso incFam.EBTCardList.Count > 0 Then
-                        FMMprtIncFIDelList.Add(incFam.ID)
+                        deletedIncomeFamilyIds.Add(incFam.ID)
                     End If
                 Next
 
-                If FMMprtIstDelList.Count > 0 OrElse FMMprtIncFIDelList.Count > 0 Then
+                If deletedMedDocIds.Count > 0 OrElse deletedIncomeFamilyIds.Count > 0 Then
                     Dim cnt As Integer = 0
 
                     ' This allows up to three attempts. Setting cnt to 3 ends the loop after a
@@ -87,21 +87,21 @@ Partial Public Class ClinicServicesDataService
                             End If
 
                             Dim bf As Datasets.BenefitFamilyDataset.BenefitFamilyRow = CType(ds.BenefitFamily.Rows(0), Datasets.BenefitFamilyDataset.BenefitFamilyRow)
-                            If FMMprtIstDelList.Count > 0 Then
+                            If deletedMedDocIds.Count > 0 Then
                                 For Each prtRxRw As Datasets.BenefitFamilyDataset.ParticipantRxProdContainerRow In ds.ParticipantRxProdContainer.Rows
                                     ' Stored containers linked to a deleted medical document lose
                                     ' the link, but the container itself stays.
-                                    If Not prtRxRw.IsMedDoc_IDNull AndAlso FMMprtIstDelList.Contains(prtRxRw.MedDoc_ID) Then
+                                    If Not prtRxRw.IsMedDoc_IDNull AndAlso deletedMedDocIds.Contains(prtRxRw.MedDoc_ID) Then
                                         prtRxRw.SetMedDoc_IDNull()
                                     End If
                                 Next
                             End If
 
-                            If FMMprtIncFIDelList.Count > 0 Then
+                            If deletedIncomeFamilyIds.Count > 0 Then
                                 For Each ebtRw As Datasets.BenefitFamilyDataset.EBTCardRow In ds.EBTCard.Rows
                                     ' Stored EBT cards tied to a deleted income family lose the
                                     ' IncF_ID link.
-                                    If Not ebtRw.IsIncF_IDNull AndAlso FMMprtIncFIDelList.Contains(ebtRw.IncF_ID) Then
+                                    If Not ebtRw.IsIncF_IDNull AndAlso deletedIncomeFamilyIds.Contains(ebtRw.IncF_ID) Then
                                         ebtRw.SetIncF_IDNull()
                                     End If
                                 Next
@@ -293,48 +293,48 @@ Partial Public Class ClinicServicesDataService
 
                                     Dim delSuccess As Boolean = True
 
-                                    Dim prtIsnts As New List(Of Datasets.BenefitFamilyDataset.FIRow)
-                                    Dim prtIsnts1 As New List(Of Datasets.BenefitFamilyDataset.ParticipantEBTIssuanceRow)
+                                    Dim prtFIRows As New List(Of Datasets.BenefitFamilyDataset.FIRow)
+                                    Dim prtEBTIssuanceRows As New List(Of Datasets.BenefitFamilyDataset.ParticipantEBTIssuanceRow)
                                     For Each fiR As Datasets.BenefitFamilyDataset.FIRow In dicFI(FM.ParticipantList(0).ID)
                                         If Not fiR.IsPRX_IDNull AndAlso fiR.PRX_ID.Equals(prtRx.ID) Then
-                                            prtIsnts.Add(fiR)
+                                            prtFIRows.Add(fiR)
                                         End If
                                     Next
 
                                     For Each ebt As Datasets.BenefitFamilyDataset.ParticipantEBTIssuanceRow In dicEbtIssuance(FM.ParticipantList(0).ID)
                                         If ebt.PRx_ID.Equals(prtRx.ID) Then
-                                            prtIsnts1.Add(ebt)
+                                            prtEBTIssuanceRows.Add(ebt)
                                         End If
                                     Next
 
-                                    If prtIsnts.Count > 0 Then
-                                        For Each fiRw As Datasets.BenefitFamilyDataset.FIRow In prtIsnts
-                                            Dim toFind As Boolean = False
+                                    If prtFIRows.Count > 0 Then
+                                        For Each fiRw As Datasets.BenefitFamilyDataset.FIRow In prtFIRows
+                                            Dim found As Boolean = False
                                             For Each fiObj As BusinessObjects.FI In FM.ParticipantList(0).FIDeletedList
                                                 If fiObj.FI_Nr.Equals(fiRw.FI_Nr) Then
-                                                    toFind = True
+                                                    found = True
                                                     Exit For
                                                 End If
                                             Next
 
-                                            If Not toFind Then
+                                            If Not found Then
                                                 delSuccess = False
                                                 Exit For
                                             End If
                                         Next
                                     End If
 
-                                    If prtIsnts1.Count > 0 Then
-                                        For Each ebt As Datasets.BenefitFamilyDataset.ParticipantEBTIssuanceRow In prtIsnts1
-                                            Dim toFind As Boolean = False
+                                    If prtEBTIssuanceRows.Count > 0 Then
+                                        For Each ebt As Datasets.BenefitFamilyDataset.ParticipantEBTIssuanceRow In prtEBTIssuanceRows
+                                            Dim found As Boolean = False
                                             For Each ebtObj As BusinessObjects.ParticipantEBTIssuance In FM.ParticipantList(0).ParticipantEBTIssuanceDeletedList
                                                 If ebtObj.ID.Equals(ebt.ID) Then
-                                                    toFind = True
+                                                    found = True
                                                     Exit For
                                                 End If
                                             Next
 
-                                            If Not toFind Then
+                                            If Not found Then
                                                 delSuccess = False
                                                 Exit For
                                             End If
@@ -362,18 +362,18 @@ Partial Public Class ClinicServicesDataService
                                         Dim blnInactive As Boolean = False
                                         For Each prt As Datasets.BenefitFamilyDataset.ParticipantRXRow In dicPrt(FM.ParticipantList(0).ID)
                                             If prt.ID.Equals(prtRXObj.ID) Then
-                                                Dim SRx_ID As Guid = Guid.Empty
+                                                Dim SRx1_ID As Guid = Guid.Empty
                                                 ' A null stored SRx1_ID or SRX2_ID counts as
                                                 ' Guid.Empty, so it only matches an object whose
                                                 ' value is Guid.Empty.
                                                 If Not prt.IsSRx1_IDNull Then
-                                                    SRx_ID = prt.SRx1_ID
+                                                    SRx1_ID = prt.SRx1_ID
                                                 End If
                                                 Dim SRX2_ID As Guid = Guid.Empty
                                                 If Not prt.IsSRX2_IDNull Then
                                                     SRX2_ID = prt.SRX2_ID
                                                 End If
-                                                If prt.SRx_ID.Equals(prtRXObj.SRx_ID) AndAlso SRx_ID.Equals(prtRXObj.SRx1_ID) AndAlso SRX2_ID.Equals(prtRXObj.SRX2_ID) Then
+                                                If prt.SRx_ID.Equals(prtRXObj.SRx_ID) AndAlso SRx1_ID.Equals(prtRXObj.SRx1_ID) AndAlso SRX2_ID.Equals(prtRXObj.SRX2_ID) Then
                                                     Exit For
                                                 Else
                                                     blnInactive = True
@@ -431,35 +431,35 @@ Partial Public Class ClinicServicesDataService
                                 indx = 0
 
                                 'validation for deleted FI
-                                Dim dicFi_New As New List(Of Guid)
-                                Dim dicFi_New_Del As New List(Of Guid)
-                                Dim dicFi_New_Upd As New List(Of Guid)
+                                Dim acceptedRxIds As New List(Of Guid)
+                                Dim deletedRxIds As New List(Of Guid)
+                                Dim updatedRxIds As New List(Of Guid)
                                 Dim srv_msg As String = "Cannot save the following FIs because their Food Packages have been deleted by another user.  Please refresh your data and print the FIs again. " & vbCrLf & "{0}"
                                 Dim srv_msg1 As String = "Cannot save the following FIs because their Food Packages have been updated by another user.  Please refresh your data and print the FIs again. " & vbCrLf & "{0}"
                                 Dim del_FI As String = String.Empty
                                 Dim upd_FI As String = String.Empty
                                 ' New FIs are grouped by PRX_ID. Each package's verdict is kept in
-                                ' dicFi_New (accept), dicFi_New_Del (deleted) or dicFi_New_Upd
+                                ' acceptedRxIds (accept), deletedRxIds (deleted) or updatedRxIds
                                 ' (updated), so each package is checked only once. Rejected FI
                                 ' numbers are joined with vbCrLf.
                                 While indx < FM.ParticipantList(0).FIList.Count
                                     Dim curFI As BusinessObjects.FI = FM.ParticipantList(0).FIList(indx)
 
                                     If curFI.isNew Then
-                                        Dim findFIId As Guid
+                                        Dim fiRxId As Guid
                                         ' Every new FI must carry a PRX_ID, because Value throws
                                         ' InvalidOperationException on an empty Nullable.
-                                        findFIId = curFI.PRX_ID.Value
-                                        If dicFi_New.Contains(findFIId) Then
+                                        fiRxId = curFI.PRX_ID.Value
+                                        If acceptedRxIds.Contains(fiRxId) Then
                                             indx += 1
-                                        ElseIf dicFi_New_Del.Contains(findFIId) Then
+                                        ElseIf deletedRxIds.Contains(fiRxId) Then
                                             If String.IsNullOrEmpty(del_FI) Then
                                                 del_FI = curFI.FI_Nr
                                             Else
                                                 del_FI &= vbCrLf & curFI.FI_Nr
                                             End If
                                             FM.ParticipantList(0).FIList.RemoveAt(indx)
-                                        ElseIf dicFi_New_Upd.Contains(findFIId) Then
+                                        ElseIf updatedRxIds.Contains(fiRxId) Then
                                             If String.IsNullOrEmpty(upd_FI) Then
                                                 upd_FI = curFI.FI_Nr
                                             Else
@@ -470,7 +470,7 @@ Partial Public Class ClinicServicesDataService
                                             Dim foundIt As Boolean = False
                                             Dim prtRxRw As Datasets.BenefitFamilyDataset.ParticipantRXRow = Nothing
                                             For Each prtRxRw1 As Datasets.BenefitFamilyDataset.ParticipantRXRow In dicPrt(FM.ParticipantList(0).ID)
-                                                If prtRxRw1.ID.Equals(findFIId) Then
+                                                If prtRxRw1.ID.Equals(fiRxId) Then
                                                     prtRxRw = prtRxRw1
                                                     foundIt = True
                                                     Exit For
@@ -483,17 +483,17 @@ Partial Public Class ClinicServicesDataService
                                             If Not foundIt Then
                                                 Dim wasItSaved As Boolean = False
                                                 For Each prtObj As BusinessObjects.ParticipantRX In FM.ParticipantList(0).ParticipantRXList
-                                                    If prtObj.ID.Equals(findFIId) And prtObj.isNew Then
+                                                    If prtObj.ID.Equals(fiRxId) And prtObj.isNew Then
                                                         wasItSaved = True
                                                         Exit For
                                                     End If
                                                 Next
 
                                                 If wasItSaved Then
-                                                    dicFi_New.Add(findFIId)
+                                                    acceptedRxIds.Add(fiRxId)
                                                     indx += 1
                                                 Else
-                                                    dicFi_New_Del.Add(findFIId)
+                                                    deletedRxIds.Add(fiRxId)
                                                     If String.IsNullOrEmpty(del_FI) Then
                                                         del_FI = curFI.FI_Nr
                                                     Else
@@ -502,51 +502,51 @@ Partial Public Class ClinicServicesDataService
                                                     FM.ParticipantList(0).FIList.RemoveAt(indx)
                                                 End If
                                             Else
-                                                Dim prtObjj As BusinessObjects.ParticipantRX = FM.ParticipantList(0).ParticipantRXList.FirstOrDefault(Function(c) c.ID.Equals(findFIId))
+                                                Dim prtRxObj As BusinessObjects.ParticipantRX = FM.ParticipantList(0).ParticipantRXList.FirstOrDefault(Function(c) c.ID.Equals(fiRxId))
 
-                                                If prtObjj IsNot Nothing Then
+                                                If prtRxObj IsNot Nothing Then
                                                     Dim SRx_ID As Guid
                                                     ' The Original SRx IDs are used when set and not
                                                     ' empty, because they hold what this user loaded.
                                                     ' Otherwise the current values are used.
-                                                    If prtObjj.OriginalSRx_ID.HasValue AndAlso Not prtObjj.OriginalSRx_ID.Value.Equals(Guid.Empty) Then
-                                                        SRx_ID = prtObjj.OriginalSRx_ID.Value
+                                                    If prtRxObj.OriginalSRx_ID.HasValue AndAlso Not prtRxObj.OriginalSRx_ID.Value.Equals(Guid.Empty) Then
+                                                        SRx_ID = prtRxObj.OriginalSRx_ID.Value
                                                     Else
-                                                        SRx_ID = prtObjj.SRx_ID
+                                                        SRx_ID = prtRxObj.SRx_ID
                                                     End If
                                                     Dim SRx1_ID As Guid
-                                                    If prtObjj.OriginalSRx1_ID.HasValue AndAlso Not prtObjj.OriginalSRx1_ID.Value.Equals(Guid.Empty) Then
-                                                        SRx1_ID = prtObjj.OriginalSRx1_ID.Value
+                                                    If prtRxObj.OriginalSRx1_ID.HasValue AndAlso Not prtRxObj.OriginalSRx1_ID.Value.Equals(Guid.Empty) Then
+                                                        SRx1_ID = prtRxObj.OriginalSRx1_ID.Value
                                                     Else
-                                                        SRx1_ID = prtObjj.SRx1_ID.GetValueOrDefault()
+                                                        SRx1_ID = prtRxObj.SRx1_ID.GetValueOrDefault()
                                                     End If
                                                     Dim SRx2_ID As Guid
-                                                    If prtObjj.OriginalSRX2_ID.HasValue AndAlso Not prtObjj.OriginalSRX2_ID.Value.Equals(Guid.Empty) Then
-                                                        SRx2_ID = prtObjj.OriginalSRX2_ID.Value
+                                                    If prtRxObj.OriginalSRX2_ID.HasValue AndAlso Not prtRxObj.OriginalSRX2_ID.Value.Equals(Guid.Empty) Then
+                                                        SRx2_ID = prtRxObj.OriginalSRX2_ID.Value
                                                     Else
-                                                        SRx2_ID = prtObjj.SRX2_ID.GetValueOrDefault()
+                                                        SRx2_ID = prtRxObj.SRX2_ID.GetValueOrDefault()
                                                     End If
-                                                    Dim SRx11_ID As Guid = Guid.Empty
+                                                    Dim storedSRx1_ID As Guid = Guid.Empty
                                                     If Not prtRxRw.IsSRx1_IDNull Then
-                                                        SRx11_ID = prtRxRw.SRx1_ID
+                                                        storedSRx1_ID = prtRxRw.SRx1_ID
                                                     End If
 
-                                                    Dim SRx21_ID As Guid = Guid.Empty
+                                                    Dim storedSRx2_ID As Guid = Guid.Empty
                                                     If Not prtRxRw.IsSRX2_IDNull Then
-                                                        SRx21_ID = prtRxRw.SRX2_ID
+                                                        storedSRx2_ID = prtRxRw.SRX2_ID
                                                     End If
                                                     'DE9834-3/8/2013-START
-                                                    Dim haschanged As Boolean = SRx_ID.Equals(prtRxRw.SRx_ID) AndAlso SRx1_ID.Equals(SRx11_ID) AndAlso SRx2_ID.Equals(SRx21_ID)
-                                                    Dim dateswitched As Boolean = prtObjj.ModifyDt <> prtRxRw.ModifyDt
-                                                    ' haschanged is True when the three IDs match the
+                                                    Dim isUnchanged As Boolean = SRx_ID.Equals(prtRxRw.SRx_ID) AndAlso SRx1_ID.Equals(storedSRx1_ID) AndAlso SRx2_ID.Equals(storedSRx2_ID)
+                                                    Dim dateswitched As Boolean = prtRxObj.ModifyDt <> prtRxRw.ModifyDt
+                                                    ' isUnchanged is True when the three IDs match the
                                                     ' stored row. Taken together, the FIs are rejected
                                                     ' only when the IDs differ, ModifyDt is equal and
                                                     ' ModifyStfpID differs.
-                                                    If haschanged Or (dateswitched Or (prtObjj.ModifyStfpID.Equals(prtRxRw.ModifyStfpID) AndAlso prtObjj.ModifyDt = prtRxRw.ModifyDt)) Then
-                                                        dicFi_New.Add(findFIId)
+                                                    If isUnchanged Or (dateswitched Or (prtRxObj.ModifyStfpID.Equals(prtRxRw.ModifyStfpID) AndAlso prtRxObj.ModifyDt = prtRxRw.ModifyDt)) Then
+                                                        acceptedRxIds.Add(fiRxId)
                                                         indx += 1
                                                     Else
-                                                        dicFi_New_Upd.Add(findFIId)
+                                                        updatedRxIds.Add(fiRxId)
                                                         If String.IsNullOrEmpty(upd_FI) Then
                                                             upd_FI = curFI.FI_Nr
                                                         Else
@@ -555,7 +555,7 @@ Partial Public Class ClinicServicesDataService
                                                         FM.ParticipantList(0).FIList.RemoveAt(indx)
                                                         ' The package is removed along with its FIs, so the
                                                         ' other user's update to it is not overwritten.
-                                                        FM.ParticipantList(0).ParticipantRXList.Remove(prtObjj)
+                                                        FM.ParticipantList(0).ParticipantRXList.Remove(prtRxObj)
                                                     End If
                                                     'DE9834-3/8/2013-END
                                                 Else
@@ -678,13 +678,13 @@ Partial Public Class ClinicServicesDataService
                                                     SRX2_ID = prtRxRw.SRX2_ID
                                                 End If
 
-                                                Dim haschanged As Boolean = prt.SRx_ID.Equals(prtRxRw.SRx_ID) AndAlso prt.SRx1_ID.Equals(SRx1_ID) AndAlso prt.SRX2_ID.Equals(SRX2_ID)
+                                                Dim isUnchanged As Boolean = prt.SRx_ID.Equals(prtRxRw.SRx_ID) AndAlso prt.SRx1_ID.Equals(SRx1_ID) AndAlso prt.SRX2_ID.Equals(SRX2_ID)
                                                 Dim dateswitched As Boolean = prt.ModifyDt <> prtRxRw.ModifyDt
                                                 ' This is the same accept rule as for FIs, negated.
                                                 ' It rejects only when the SRx IDs differ, ModifyDt
                                                 ' is equal and ModifyStfpID differs. The package is
                                                 ' removed too.
-                                                If Not (haschanged Or (dateswitched Or (prt.ModifyStfpID.Equals(prtRxRw.ModifyStfpID) AndAlso prt.ModifyDt = prtRxRw.ModifyDt))) Then
+                                                If Not (isUnchanged Or (dateswitched Or (prt.ModifyStfpID.Equals(prtRxRw.ModifyStfpID) AndAlso prt.ModifyDt = prtRxRw.ModifyDt))) Then
 
                                                     blnDelRx = True
                                                     indx = FM.ParticipantList(0).ParticipantEBTIssuanceList.Count
@@ -729,11 +729,11 @@ Partial Public Class ClinicServicesDataService
                         ' ToList is needed because the loop clears FMCheckBookList, which a
                         ' deferred query would still be enumerating.
                         For Each fmcbppt In ppts.ToList()
-                            Dim foodvoucher As New ClinicServicesDataUtility
+                            Dim dataUtility As New ClinicServicesDataUtility
                             ' When CheckForFMCoupons returns True, the participant's whole
                             ' checkbook list is cleared, not only the new book, and FMEligibleIn
                             ' is set.
-                            If foodvoucher.CheckForFMCoupons(fmcbppt.participant.ID, fmcbppt.fmcb.FirstCheckNr.Value, fmcbppt.fmcb.LastCheckNr.Value, fmcbppt.fmcb.FMGS_ID) Then
+                            If dataUtility.CheckForFMCoupons(fmcbppt.participant.ID, fmcbppt.fmcb.FirstCheckNr.Value, fmcbppt.fmcb.LastCheckNr.Value, fmcbppt.fmcb.FMGS_ID) Then
                                 fmcbppt.participant.FMCheckBookList.Clear()
                                 fmcbppt.participant.FMEligibleIn = True
                                 'on concurrency condition clear the newly added coupons and return it to service layer. if auto save does not save the record with coupons still the page load will read the new coupons from database.
