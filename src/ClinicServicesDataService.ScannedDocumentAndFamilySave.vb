@@ -72,8 +72,8 @@ Partial Public Class ClinicServicesDataService
             ' submitted, not the object the save returns.
             compressedByteArray = Nothing
             If entity.Disconnected Then
-                Using gzCompressEnity As New GZipCompression(Of BenefitFamilyDatasetEntity)
-                    compressedByteArray = gzCompressEnity.Compress(entity)
+                Using gzipCompression As New GZipCompression(Of BenefitFamilyDatasetEntity)
+                    compressedByteArray = gzipCompression.Compress(entity)
                 End Using
             End If
 
@@ -142,8 +142,8 @@ Partial Public Class ClinicServicesDataService
                 Dim errorLogger As New ErrorLoggingService
                 Dim excpEntity() As Byte = Nothing
 
-                Using gzCompressEnity As New GZipCompression(Of BenefitFamilyDatasetEntity)
-                    excpEntity = gzCompressEnity.Compress(entity)
+                Using gzipCompression As New GZipCompression(Of BenefitFamilyDatasetEntity)
+                    excpEntity = gzipCompression.Compress(entity)
                 End Using
 
 

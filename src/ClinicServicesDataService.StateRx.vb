@@ -30,7 +30,7 @@ Partial Public Class ClinicServicesDataService
             Dim dbSFIList As ServiceList(Of StateFI) = New ServiceList(Of StateFI)
             Dim dbSRxList As Dictionary(Of Guid, StateRx) = New Dictionary(Of Guid, StateRx)
             Dim updatedInformation As BenefitFamilyDatasetEntity = New BenefitFamilyDatasetEntity
-            Dim sqlArray As New ClinicServicesDataUtility
+            Dim dataUtility As New ClinicServicesDataUtility
 
             'SFI portion of the	update
             Dim xmlParam As XDocument = New XDocument(New XElement("sfis"))
@@ -48,7 +48,7 @@ Partial Public Class ClinicServicesDataService
                 root.Add(sfi)
             Next
             'GetList of SFIs
-            returnStateFI = sqlArray.GetStateFIs(xmlParam)
+            returnStateFI = dataUtility.GetStateFIs(xmlParam)
             'enter into updateResult
             Dim updatedResultSFi As Dictionary(Of Guid, Guid?) = New Dictionary(Of Guid, Guid?)
             ' The keys are copied so the loop below can assign values in returnStateFI without
@@ -105,7 +105,7 @@ Partial Public Class ClinicServicesDataService
                 root.Add(srx)
             Next
             'GetList of SRx
-            returnStateSRx = sqlArray.GetStateRxs(xmlParam)
+            returnStateSRx = dataUtility.GetStateRxs(xmlParam)
             'enter into updateResult
             Dim updatedSRxResult As Dictionary(Of Guid, Guid?) = New Dictionary(Of Guid, Guid?)
             For Each key In returnStateSRx.Keys
@@ -183,19 +183,19 @@ Partial Public Class ClinicServicesDataService
                 ' Members are taken from the first benefit family only; an empty
                 ' BenefitFamilyList throws.
                 For Each part As Participant In fm.ParticipantList
-                    For Each parttx As ParticipantRX In part.ParticipantRXList
+                    For Each partRx As ParticipantRX In part.ParticipantRXList
                         ' Only new or changed prescriptions are repointed. Ids not in the
                         ' lookup result are left as submitted.
-                        If parttx.isChanged OrElse parttx.isNew Then
+                        If partRx.isChanged OrElse partRx.isNew Then
                             'update with sRx id
-                            If returnStateSRx.ContainsKey(parttx.SRx_ID) Then
-                                parttx.SRx_ID = returnStateSRx(parttx.SRx_ID)
+                            If returnStateSRx.ContainsKey(partRx.SRx_ID) Then
+                                partRx.SRx_ID = returnStateSRx(partRx.SRx_ID)
                             End If
-                            If parttx.SRx1_ID.HasValue AndAlso returnStateSRx.ContainsKey(parttx.SRx1_ID.Value) Then
-                                parttx.SRx1_ID = returnStateSRx(parttx.SRx1_ID.Value)
+                            If partRx.SRx1_ID.HasValue AndAlso returnStateSRx.ContainsKey(partRx.SRx1_ID.Value) Then
+                                partRx.SRx1_ID = returnStateSRx(partRx.SRx1_ID.Value)
                             End If
-                            If parttx.SRX2_ID.HasValue AndAlso returnStateSRx.ContainsKey(parttx.SRX2_ID.Value) Then
-                                parttx.SRX2_ID = returnStateSRx(parttx.SRX2_ID.Value)
+                            If partRx.SRX2_ID.HasValue AndAlso returnStateSRx.ContainsKey(partRx.SRX2_ID.Value) Then
+                                partRx.SRX2_ID = returnStateSRx(partRx.SRX2_ID.Value)
                             End If
                         End If
                     Next
@@ -209,9 +209,9 @@ Partial Public Class ClinicServicesDataService
                             End If
                         Next
                     Else
-                        For Each BenefitBalance As FI In part.FIList
-                            If returnStateFI.ContainsKey(BenefitBalance.SFI_ID) Then
-                                BenefitBalance.SFI_ID = returnStateFI.Item(BenefitBalance.SFI_ID)
+                        For Each aFI As FI In part.FIList
+                            If returnStateFI.ContainsKey(aFI.SFI_ID) Then
+                                aFI.SFI_ID = returnStateFI.Item(aFI.SFI_ID)
                             End If
                         Next
                     End If
@@ -360,7 +360,7 @@ Partial Public Class ClinicServicesDataService
                 Next
                 If fullCheck = True Then
                     'equal confirm
-                    matchDbSrxContent = CType(sRx.SRxContentsList(0), SRxContents).SRx_ID
+                    matchDbSrxContent = sRx.SRxContentsList(0).SRx_ID
                     result = True
                     notMatchDbSrxContent = CType(dt.Rows(i - 1).Item("SRx_ID"), Guid)
                 End If

@@ -45,11 +45,11 @@ Partial Public Class ClinicServicesDataService
     ''' </summary>
     Private Sub AddStateRx(ByVal stateRxEntity As StateRx, ByVal connectionString As String)
         Dim connection As SqlConnection = New SqlConnection(connectionString)
-        Dim insertSProcParticipantRecord As String = "INSERT INTO StateRx " & _
+        Dim insertStatement As String = "INSERT INTO StateRx " & _
                 "([ID],[InsertStfpID],[InsertDt])" & _
                 "VALUES(@ID, @InsertStfpID, @InsertDt)"
 
-        Dim insertCommand As SqlCommand = New SqlCommand(insertSProcParticipantRecord, connection)
+        Dim insertCommand As SqlCommand = New SqlCommand(insertStatement, connection)
         Dim parm As SqlParameter = New SqlParameter("@ID", SqlDbType.UniqueIdentifier)
         parm.Value = stateRxEntity.ID
         insertCommand.Parameters.Add(parm)
@@ -76,11 +76,11 @@ Partial Public Class ClinicServicesDataService
     ''' </summary>
     Private Sub AddStateRxContents(ByVal stateRxContents As SRxContents, ByVal connectionString As String)
         Dim connection As SqlConnection = New SqlConnection(connectionString)
-        Dim insertSProcParticipantRecord As String = "INSERT INTO SRxContents " & _
+        Dim insertStatement As String = "INSERT INTO SRxContents " & _
                 "([ID],[SRx_ID],[SFI_ID],[FISeqNr],[InsertStfpID],[InsertDt])" & _
                 "VALUES(@ID, @SRx_ID, @SFI_ID, @FISeqNr, @InsertStfpID, @InsertDt)"
 
-        Dim insertCommand As SqlCommand = New SqlCommand(insertSProcParticipantRecord, connection)
+        Dim insertCommand As SqlCommand = New SqlCommand(insertStatement, connection)
         Dim parm As SqlParameter = New SqlParameter("@ID", SqlDbType.UniqueIdentifier)
         parm.Value = stateRxContents.ID
         insertCommand.Parameters.Add(parm)

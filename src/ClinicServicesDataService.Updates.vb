@@ -44,7 +44,7 @@ Partial Public Class ClinicServicesDataService
             Dim newCln_ID As Guid = Guid.Empty
 
             If entity.BenefitFamilyList.Count > 0 Then
-                For Each Fmem As FamilyMember In CType(entity.BenefitFamilyList(0), BenefitFamily).FamilyMemberList
+                For Each Fmem As FamilyMember In entity.BenefitFamilyList(0).FamilyMemberList
                     For Each aParticipant As Participant In Fmem.ParticipantList
                         For Each aFI As FI In aParticipant.FIList
                             If aFI.isNew Then
@@ -99,15 +99,15 @@ Partial Public Class ClinicServicesDataService
         Catch ex As Exception
             If Not sessionError Then
                 Dim errorLogger As New ErrorLoggingServices.Services.ErrorLoggingService
-                Dim saveBSDs As Byte() = Nothing
+                Dim compressedByteArray As Byte() = Nothing
                 'Get the byte() of benefitFamilyDataset
                 Using GZip As New GZipCompression(Of BenefitFamilyDatasetEntity)
-                    saveBSDs = GZip.Compress(entity)
+                    compressedByteArray = GZip.Compress(entity)
                 End Using
                 If errorLogId = 0 Then
-                    errorLogId = errorLogger.SaveErrorLog(saveBSDs, isEntityDisconnected, ex, entity.SessionID, "WCF Services - RetrieveParticipants")
+                    errorLogId = errorLogger.SaveErrorLog(compressedByteArray, isEntityDisconnected, ex, entity.SessionID, "WCF Services - RetrieveParticipants")
                 Else
-                    errorLogId = errorLogger.SaveErrorLog(saveBSDs, isEntityDisconnected, errorLogId, ex, entity.SessionID, "WCF Services - RetrieveParticipants")
+                    errorLogId = errorLogger.SaveErrorLog(compressedByteArray, isEntityDisconnected, errorLogId, ex, entity.SessionID, "WCF Services - RetrieveParticipants")
                 End If
 
             End If
@@ -228,13 +228,13 @@ Partial Public Class ClinicServicesDataService
             If Not sessionError Then
                 Dim errorLogger As New ErrorLoggingServices.Services.ErrorLoggingService
 
-                Dim saveBSDs As Byte() = Nothing
+                Dim compressedByteArray As Byte() = Nothing
                 'Get byte() of roster family Id object and pass that byte() to SaveErrorlog() method
                 Using GZip As New GZipCompression(Of FamilyRosterDatasetEntity)
-                    saveBSDs = GZip.Compress(entity)
+                    compressedByteArray = GZip.Compress(entity)
                 End Using
 
-                errorLogId = errorLogger.SaveErrorLog(saveBSDs, ex, entity.SessionID, "WCF Services - SaveRosterFamilyIds")
+                errorLogId = errorLogger.SaveErrorLog(compressedByteArray, ex, entity.SessionID, "WCF Services - SaveRosterFamilyIds")
             End If
             Dim TALMEBEXFault As New TALMEBEXServiceException(errorLogId, ex.Message, ex.StackTrace, ex.Source, ex.InnerException)
             Throw New FaultException(Of TALMEBEXServiceException)(TALMEBEXFault, New FaultReason(TALMEBEXFault.Message), New FaultCode("Service"))
@@ -270,13 +270,13 @@ Partial Public Class ClinicServicesDataService
             Dim errorLogId As Integer = 0
             If Not sessionError Then
                 Dim errorLogger As New ErrorLoggingServices.Services.ErrorLoggingService
-                Dim saveBSDs As Byte() = Nothing
+                Dim compressedByteArray As Byte() = Nothing
                 'Get byte() of roster member Id object and pass that byte() to SaveErrorlog() method
                 Using GZip As New GZipCompression(Of MemberRosterDatasetEntity)
-                    saveBSDs = GZip.Compress(entity)
+                    compressedByteArray = GZip.Compress(entity)
                 End Using
 
-                errorLogId = errorLogger.SaveErrorLog(saveBSDs, ex, entity.SessionID, "WCF Services - SaveRosterMembersIds")
+                errorLogId = errorLogger.SaveErrorLog(compressedByteArray, ex, entity.SessionID, "WCF Services - SaveRosterMembersIds")
             End If
             Dim TALMEBEXFault As New TALMEBEXServiceException(errorLogId, ex.Message, ex.StackTrace, ex.Source, ex.InnerException)
             Throw New FaultException(Of TALMEBEXServiceException)(TALMEBEXFault, New FaultReason(TALMEBEXFault.Message), New FaultCode("Service"))
@@ -345,13 +345,13 @@ Partial Public Class ClinicServicesDataService
             Dim errorLogId As Integer = 0
             If Not sessionError Then
                 Dim errorLogger As New ErrorLoggingServices.Services.ErrorLoggingService
-                Dim saveBSDs As Byte() = Nothing
+                Dim compressedByteArray As Byte() = Nothing
                 'Get byte() of cert snapshot  and pass that byte() to SaveErrorlog() method
                 Using GZip As New GZipCompression(Of CertificationSnapshotDataSetEntity)
-                    saveBSDs = GZip.Compress(entity)
+                    compressedByteArray = GZip.Compress(entity)
                 End Using
 
-                errorLogId = errorLogger.SaveErrorLog(saveBSDs, ex, entity.SessionID, "WCF Services - SaveCertificationSnapshot")
+                errorLogId = errorLogger.SaveErrorLog(compressedByteArray, ex, entity.SessionID, "WCF Services - SaveCertificationSnapshot")
             End If
             Dim TALMEBEXFault As New TALMEBEXServiceException(errorLogId, ex.Message, ex.StackTrace, ex.Source, ex.InnerException)
             Throw New FaultException(Of TALMEBEXServiceException)(TALMEBEXFault, New FaultReason(TALMEBEXFault.Message), New FaultCode("Service"))
